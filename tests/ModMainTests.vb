@@ -1,6 +1,3 @@
-Imports System.IO
-Imports Xunit
-
 ' Each test runs the built program with mono, as Dr_Pro3 starts it, in a temp folder of its own.
 Public Class ModMainTests
 
