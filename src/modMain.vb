@@ -84,8 +84,8 @@ Module modMain
 
             ' CompactDatabase needs a target that does not exist yet.
             If Dir(sTmpFile) <> "" Then Kill(sTmpFile)
-            sConnectStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & AccessMDBFile & ";Jet OLEDB:Database Password='" & Password & "'"
-            sConnectStr_tmp = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sTmpFile & ";Jet OLEDB:Database Password='" & Password & "'"
+            sConnectStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & AccessMDBFile & ";Jet OLEDB:Database Password='" & Replace(Password, "'", "''") & "'"
+            sConnectStr_tmp = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sTmpFile & ";Jet OLEDB:Database Password='" & Replace(Password, "'", "''") & "'"
 
             oJetEngine = New JRO.JetEngine
 
@@ -105,7 +105,13 @@ Module modMain
 
             Dim newdatabase As New IO.FileInfo(sTmpFile)
 
-            newdatabase.MoveTo(AccessMDBFile)
+            Try
+                newdatabase.MoveTo(AccessMDBFile)
+            Catch
+                ' The original goes back to its path when the compacted file can't take it.
+                olddatabase.MoveTo(AccessMDBFile)
+                Throw
+            End Try
 
             newdatabase = Nothing
 
