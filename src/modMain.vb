@@ -80,7 +80,7 @@ Module modMain
         Try
             dtNow = Now
             ' Milliseconds are included, giving 17 digits before "_Optimize.mdb".
-            sTmpFile = sTmpPath & dtNow.ToString("yyyyMMddHHmmss") & "" & dtNow.Millisecond.ToString("000") & "_Optimize.mdb"
+            sTmpFile = sTmpPath & dtNow.ToString("yyyyMMddHHmmss") & dtNow.Millisecond.ToString("000") & "_Optimize.mdb"
 
             ' CompactDatabase needs a target that does not exist yet.
             If Dir(sTmpFile) <> "" Then Kill(sTmpFile)
