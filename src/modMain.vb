@@ -84,8 +84,10 @@ Module modMain
 
             ' CompactDatabase needs a target that does not exist yet.
             If Dir(sTmpFile) <> "" Then Kill(sTmpFile)
-            sConnectStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & AccessMDBFile & ";Jet OLEDB:Database Password='" & Replace(Password, "'", "''") & "'"
-            sConnectStr_tmp = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sTmpFile & ";Jet OLEDB:Database Password='" & Replace(Password, "'", "''") & "'"
+            ' Apostrophes are doubled inside the quoted password value.
+            Password = Replace(Password, "'", "''")
+            sConnectStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & AccessMDBFile & ";Jet OLEDB:Database Password='" & Password & "'"
+            sConnectStr_tmp = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sTmpFile & ";Jet OLEDB:Database Password='" & Password & "'"
 
             oJetEngine = New JRO.JetEngine
 
